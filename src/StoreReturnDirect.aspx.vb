@@ -419,6 +419,7 @@ Public Class PharmacyStore_StoreReturnDirect
                                     CType(.FindControl("txtFooterIssueDt"), HtmlInputText).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditemsidate"), HtmlInputHidden)).Value
                                     CType(.FindControl("txtFooterBatchName"), HtmlInputText).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditembatchno"), HtmlInputHidden)).Value
                                     CType(.FindControl("hidFooterBatchCode"), HtmlInputHidden).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditembatchno"), HtmlInputHidden)).Value
+                                    CType(.FindControl("hid_batch"), HtmlInputHidden).Value = (CType(RptStoreReturn.Items(Count).FindControl("hidbatch"), HtmlInputHidden)).Value
                                     CType(.FindControl("txtFooterExpDate"), HtmlInputText).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditemexpdt"), HtmlInputHidden)).Value
                                     CType(.FindControl("hidFooterExpDate"), HtmlInputHidden).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditemexpdt"), HtmlInputHidden)).Value
                                     CType(.FindControl("txtFooterQty"), HtmlInputText).Value = (CType(RptStoreReturn.Items(Count).FindControl("hiditemqty"), HtmlInputHidden)).Value
