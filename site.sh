@@ -39,11 +39,10 @@ database() {  # $1 = fresh: load the schema and sample data again
 
 site() {  # (re)starts fastcgi-mono-server4 on the built site, and nginx in front of it
   mkdir -p "$RUN"
-  [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
-  [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
+  pkill -f "fastcgi-mono-server4.exe .*/socket=tcp:127.0.0.1:$FASTCGI_PORT" || true
+  pkill -f "nginx -c $RUN/nginx.conf" || true
   sleep 1
   nohup fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" >"$RUN/fastcgi.log" 2>&1 &
-  echo $! >"$RUN/fastcgi.pid"
   cat >"$RUN/nginx.conf" <<CONF
 pid $RUN/nginx.pid;
 error_log $RUN/nginx-error.log;

@@ -115,7 +115,7 @@
                 </tr>
             </table>
             <div id="divStockable" runat="server" style="display: none">Stockable outlet</div>
-            <div id="div1" runat="server" style="display: none">The returned quantities leave the outlet's stock.</div>
+            <div id="div1" runat="server" style="display: none"></div>
         </div>
         <div id="DivFunctionKeys" runat="server"><input type="button" value="Issued Items" onclick="openItemSearch()" /></div>
         <div id="ItemWiseSearch" runat="server"></div>
@@ -214,7 +214,7 @@
                                         <input type="text" id="txtFooterItemDesc" runat="server" clientidmode="Static" readonly="readonly" placeholder="Item" /></td>
                                     <td><input type="text" id="txtFooterBatchName" runat="server" clientidmode="Static" readonly="readonly" size="8" /></td>
                                     <td><input type="text" id="txtFooterExpDate" runat="server" clientidmode="Static" readonly="readonly" size="9" /></td>
-                                    <td><input type="text" id="txtFooterQty" runat="server" clientidmode="Static" size="5" onkeypress="return NumOnly(event)" onkeyup="FooterAmount()" /></td>
+                                    <td><input type="text" id="txtFooterQty" runat="server" clientidmode="Static" size="5" onkeypress="return NumOnly(event)" oninput="FooterAmount()" /></td>
                                     <td><input type="text" id="txtFooterRate" runat="server" clientidmode="Static" readonly="readonly" size="6" /></td>
                                     <td><input type="text" id="txtFooterAmt" runat="server" clientidmode="Static" readonly="readonly" size="7" /></td>
                                     <td>
