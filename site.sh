@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # bash site.sh test   installs what is missing, builds, starts PostgreSQL and the site afresh, runs the tests
 # bash site.sh start  installs what is missing, builds, starts PostgreSQL and the site, prints the address
-# Settings: SITE_PORT (8080), FASTCGI_PORT (9000), PGPORT (5432; must match Web.config and tests/App.config).
+# Settings: SITE_PORT (8080), FASTCGI_PORT (9000). PostgreSQL listens on its usual port 5432, which Web.config and tests/App.config name.
 set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$PWD

@@ -8,7 +8,7 @@ Namespace Cylaza.Mediware.CAS.Core
         End Function
 
         Public Function GetStoreParams(ByVal StoreCode As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT st_code, psn_grnqtydecimal FROM store WHERE st_code = @p0", StoreCode)
+            Return DataAccess.GetDataTable("SELECT psn_grnqtydecimal FROM store WHERE st_code = @p0", StoreCode)
         End Function
 
         ''' <summary>The number that the store's next return takes.</summary>
