@@ -32,9 +32,9 @@
         function clickfirstrow() {
             $('#div_medIssueList tr.item:first').addClass('selected');
         }
-        function NumOnly(e) {
+        function NumOnly(e, decimals) {
             var key = e.which || e.keyCode;
-            return key < 32 || (key >= 48 && key <= 57);
+            return key < 32 || (key >= 48 && key <= 57) || (key === 46 && decimals > 0);
         }
         function callPageMethod(name, args, done) {
             $.ajax({ type: 'POST', url: 'StoreReturnDirect.aspx/' + name, contentType: 'application/json; charset=utf-8',
@@ -214,7 +214,7 @@
                                         <input type="text" id="txtFooterItemDesc" runat="server" clientidmode="Static" readonly="readonly" placeholder="Item" /></td>
                                     <td><input type="text" id="txtFooterBatchName" runat="server" clientidmode="Static" readonly="readonly" size="8" /></td>
                                     <td><input type="text" id="txtFooterExpDate" runat="server" clientidmode="Static" readonly="readonly" size="9" /></td>
-                                    <td><input type="text" id="txtFooterQty" runat="server" clientidmode="Static" size="5" onkeypress="return NumOnly(event)" oninput="FooterAmount()" /></td>
+                                    <td><input type="text" id="txtFooterQty" runat="server" clientidmode="Static" size="5" onkeypress="return NumOnly(event, +$('#hidQtyDecimal').val())" oninput="FooterAmount()" /></td>
                                     <td><input type="text" id="txtFooterRate" runat="server" clientidmode="Static" readonly="readonly" size="6" /></td>
                                     <td><input type="text" id="txtFooterAmt" runat="server" clientidmode="Static" readonly="readonly" size="7" /></td>
                                     <td>

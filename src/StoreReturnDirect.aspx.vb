@@ -164,7 +164,7 @@ Public Class PharmacyStore_StoreReturnDirect
                     txtOutlet.Value = dtMaster.Rows(0)("OUC_DESC")
                     txtReturnedBy.Value = IIf(IsDBNull(dtMaster.Rows(0)("SMC_RETURBY")) = True, "", dtMaster.Rows(0)("SMC_RETURBY"))
                     txtReceivedBy.Value = IIf(IsDBNull(dtMaster.Rows(0)("SMC_RECVDBY")) = True, "", dtMaster.Rows(0)("SMC_RECVDBY"))
-                    Dim AMOUNT As String = IIf(IsDBNull(dtMaster.Rows(0)("SMN_AMOUNT")) = True, "", dtMaster.Rows(0)("SMN_AMOUNT"))
+                    Dim AMOUNT As String = IIf(IsDBNull(dtMaster.Rows(0)("SMN_AMOUNT")) = True, 0, dtMaster.Rows(0)("SMN_AMOUNT"))
                     txtRemarks.Value = dtMaster.Rows(0)("SMC_ENTREMARKS").ToString()
                     txtAmount.Value = FormatNumber(CDbl(AMOUNT), ADecimal, , , True)
                     hidOutlet.Value = dtMaster.Rows(0)("OU_CODE")
@@ -269,7 +269,7 @@ Public Class PharmacyStore_StoreReturnDirect
                         CType(Ctrl.FindControl("txtFooterQty"), HtmlInputText).Focus()
                         Exit Sub
                     End If
-                    If CInt(CType(Ctrl.FindControl("txtFooterQty"), HtmlInputText).Value.Trim) = 0 Then
+                    If CDbl(CType(Ctrl.FindControl("txtFooterQty"), HtmlInputText).Value.Trim) = 0 Then
                         _GenFun.RunScript(Me, "ShowError('Warning','Quantity Must be greater than 0');", False)
                         CType(Ctrl.FindControl("txtFooterQty"), HtmlInputText).Focus()
                         Exit Sub
@@ -572,6 +572,7 @@ Public Class PharmacyStore_StoreReturnDirect
 
         Catch ex As Exception
             _GenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _GenFun.RunScript(Me, "ShowError('Error','Error on Processing');", False)
         End Try
     End Sub
     Protected Sub RptStoreReturn_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles RptStoreReturn.ItemDataBound
@@ -666,12 +667,13 @@ Public Class PharmacyStore_StoreReturnDirect
                         _GenFun.RunScript(Page, "ShowError('Error','Error on Saving');", False)
                     End If
                 Else
-                    _GenFun.RunScript(Page, "ShowError('Error','" & ResultSave & "');", True)
+                    _GenFun.RunScript(Page, "ShowError('Error','" & HttpUtility.JavaScriptStringEncode(ResultSave) & "');", True)
                 End If
 
             End If
         Catch ex As Exception
             _GenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _GenFun.RunScript(Page, "ShowError('Error','Error on Saving');", False)
         End Try
     End Sub
     Private Function ValidatePage() As Boolean
@@ -844,6 +846,7 @@ Public Class PharmacyStore_StoreReturnDirect
             End If
 
         Catch ex As Exception
+            _GenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
             Return Nothing
         End Try
     End Function

@@ -149,11 +149,11 @@ Public Class StoreReturnTests
     Public Sub J9_ShowsASavedReturn()
         Dim Site As SiteSession = TwoRows()
         Dim Number As String = Site.Field("txtReturnNo")
-        Site.PostBack("btSave", 0, "hidOutlet", "OU1", "txtReceivedBy", "Store Keeper", "txtReturnedBy", "Ward Nurse")
+        Site.PostBack("btSave", 0, "hidOutlet", "OU1", "txtReceivedBy", "Store Keeper", "txtReturnedBy", "D'Souza")
         Dim SlNo As Object = DataAccess.GetDataTable("SELECT smc_slno FROM store_return_master WHERE sm_no = @p0", Number).Rows(0)(0)
 
         Site = SiteSession.SignIn("MH1", "City Clinic", "?SlNo=" & SlNo)
-        Assert.Equal({Number, "Ward A", "Ward Nurse", "Store Keeper", "16.50", "City Clinic"}, {"txtReturnNo", "txtOutlet", "txtReturnedBy", "txtReceivedBy", "txtAmount", "txtClinic"}.Select(Function(F) Site.Field(F)))
+        Assert.Equal({Number, "Ward A", "D'Souza", "Store Keeper", "16.50", "City Clinic"}, {"txtReturnNo", "txtOutlet", "txtReturnedBy", "txtReceivedBy", "txtAmount", "txtClinic"}.Select(Function(F) Site.Field(F)))
         Assert.Matches("id=""txtOutlet""[^>]*disabled", Site.Html)
         Assert.Contains("PARACETAMOL 500MG TAB", Site.Html)
         Assert.Contains("AMX07", Site.Html)

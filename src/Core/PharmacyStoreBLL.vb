@@ -37,13 +37,13 @@ Namespace Cylaza.Mediware.CAS.Core
                 " WHERE s.ou_code = @p0 AND (@p1 = '' OR b.it_code = @p1) AND s.sid_date >= @p2 ORDER BY lblslno", OutletCode, If(ItemCode, ""), Since)
         End Function
 
-        ''' <summary>Saves the return in one transaction: its master row, a detail row for each item not removed, and the returned quantity back into the store's stock of its batch. True when saved, else the error's message.</summary>
+        ''' <summary>Saves the return in one transaction: its master row, a detail row for each item not removed, and the returned quantity back into the store's stock of its batch. Returned by, received by and remarks come with each apostrophe doubled, as for an SQL literal, and are stored as typed. True when saved, else the error's message.</summary>
         Public Function SaveStoreReturn(ByVal Master As StoreReturnMasterDTO, ByVal Mode As String) As Object
             Using Connection As NpgsqlConnection = DataAccess.OpenConnection(), Transaction As NpgsqlTransaction = Connection.BeginTransaction()
                 Try
                     Dim SlNo As Object = DataAccess.NewCommand(Connection, Transaction, "INSERT INTO store_return_master (sm_no, st_code, ou_code, smc_mhcode, smc_ouctype, smc_returby, smc_recvdby," &
                         " smn_amount, smc_entremarks, smc_type, smc_mark, smc_user, smc_finyr) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12) RETURNING smc_slno",
-                        Master.SmNo, Master.StCode, Master.OuCode, Master.MultiHospitalCode, Master.OucType, Master.RetBy, Master.RecBy, Master.Amount, Master.sEntryRemarks,
+                        Master.SmNo, Master.StCode, Master.OuCode, Master.MultiHospitalCode, Master.OucType, Master.RetBy?.Replace("''", "'"), Master.RecBy?.Replace("''", "'"), Master.Amount, Master.sEntryRemarks?.Replace("''", "'"),
                         Master.SmcType, Master.SmcMark, Master.UserCode, Master.SmcFinYr).ExecuteScalar()
                     For Each Detl As StoreReturnDetlDTO In Master.StoreRetDetl.FindAll(Function(Item) Not Item.Removed)
                         DataAccess.NewCommand(Connection, Transaction, "INSERT INTO store_return_detl (smc_slno, it_code, itc_batchno, itc_doctype, itc_docno, itc_slno, si_no, itd_expdate, srn_qty, srn_rate, srn_amount)" &
