@@ -23,7 +23,7 @@ Public Class StoreReturnTests
     End Function
 
     <Fact>
-    Public Sub J1_OpensANewReturn()
+    Public Sub OpensANewReturn()
         Dim Site As SiteSession = SiteSession.SignIn("MH1", "City Clinic")
         Assert.Matches("^SR\d{6}$", Site.Field("txtReturnNo"))
         Assert.Equal(Date.Today.ToString("dd\/MM\/yyyy"), Site.Field("txtReturnDate"))
@@ -36,7 +36,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J2_WithoutSignInEndsAtTheSignIn()
+    Public Sub WithoutSignInEndsAtTheSignIn()
         Dim Site As New SiteSession
         Site.Open("StoreReturnDirect.aspx")
         Assert.EndsWith("/SignIn.axd", Site.Url.AbsolutePath)
@@ -44,7 +44,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J3_FindsTheItemsIssuedToTheOutlet()
+    Public Sub FindsTheItemsIssuedToTheOutlet()
         Dim Site As SiteSession = SiteSession.SignIn("MH1", "City Clinic")
         Assert.Contains("id='txtValue'", Site.PageMethod("BindFillItem", "{}"))
         Dim List As String = Site.PageMethod("BindItem", "{""Oucode"":""OU1"",""itemCode"":"""",""dType"":""Y"",""dayVal"":2}")
@@ -64,7 +64,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J4_AddsRowsAndTotalsThem()
+    Public Sub AddsRowsAndTotalsThem()
         Dim Site As SiteSession = TwoRows()
         Assert.Equal(2, Rows(Site))
         Assert.Equal("16.50", Site.Field("txtAmount"))
@@ -79,7 +79,7 @@ Public Class StoreReturnTests
     <InlineData("txtFooterQty", "", "Quantity Cannot be Empty")>
     <InlineData("txtFooterQty", "0", "Quantity Must be greater than 0")>
     <InlineData("txtFooterRate", "", "Rate Cannot be Empty")>
-    Public Sub J4_RefusesAnIncompleteRow(ByVal Name As String, ByVal Value As String, ByVal Text As String)
+    Public Sub RefusesAnIncompleteRow(ByVal Name As String, ByVal Value As String, ByVal Text As String)
         Dim Site As SiteSession = SiteSession.SignIn("MH1", "City Clinic")
         Site.PostBack("lnkAdd", 0, Site.FooterFromIssue("SI101", "3").Concat({Name, Value}).ToArray())
         Assert.Contains(Message("Warning", Text), Site.Html)
@@ -87,7 +87,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J5_EditsARow()
+    Public Sub EditsARow()
         Dim Site As SiteSession = TwoRows()
         Site.PostBack("lnkEdit", 1)
         Assert.Equal("E", Site.Field("hdnMode"))
@@ -98,7 +98,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J6_DeletesARow()
+    Public Sub DeletesARow()
         Dim Site As SiteSession = TwoRows()
         Site.PostBack("lnkDelete", 0)
         Assert.Equal(1, Rows(Site))
@@ -107,14 +107,14 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J7_ClearsTheFooter()
+    Public Sub ClearsTheFooter()
         Dim Site As SiteSession = SiteSession.SignIn("MH1", "City Clinic")
         Site.PostBack("lnkClear", 0, Site.FooterFromIssue("SI101", "3"))
         Assert.All({"hidFooterItemCode", "txtFooterItemDesc", "txtFooterIssno", "txtFooterBatchName", "hidFooterBatchCode", "hidfooterdocno", "txtFooterQty", "txtFooterRate", "txtFooterAmt"}, Sub(F) Assert.Equal("", Site.Field(F)))
     End Sub
 
     <Fact>
-    Public Sub J8_SavesTheReturn()
+    Public Sub SavesTheReturn()
         Dim Site As SiteSession = TwoRows()
         Site.PostBack("btSave", 0, "txtReceivedBy", "Store Keeper")
         Assert.Contains(Message("Warning", "Please Select an Outlet"), Site.Html)
@@ -146,7 +146,7 @@ Public Class StoreReturnTests
     End Sub
 
     <Fact>
-    Public Sub J9_ShowsASavedReturn()
+    Public Sub ShowsASavedReturn()
         Dim Site As SiteSession = TwoRows()
         Dim Number As String = Site.Field("txtReturnNo")
         Site.PostBack("btSave", 0, "hidOutlet", "OU1", "txtReceivedBy", "Store Keeper", "txtReturnedBy", "D'Souza")
