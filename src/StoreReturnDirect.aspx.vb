@@ -72,17 +72,16 @@ Public Class PharmacyStore_StoreReturnDirect
         Dim MultiHospitalbll As New MultiHospitalBLL
         Dim dtGrn As DataTable
         _GenFun.CheckSession()
-        Dim PSBLL As New PharmacyStoreBLL
-        Dim dt As DataTable = PSBLL.GetInventorySettingsForHospital()
+        Dim dt As DataTable = _PSBLL.GetInventorySettingsForHospital()
         hidInveDecimal.Value = dt.Rows(0)("HON_INVENTORYDECIMAL")
         InveDecimal = dt.Rows(0)("HON_INVENTORYDECIMAL")
         hidADecimal.Value = dt.Rows(0)("HON_DECIMAL")
         ADecimal = dt.Rows(0)("HON_DECIMAL")
-        dtGrn = New PharmacyStoreBLL().GetStoreParams(Session("StoreCounter"))
+        dtGrn = _PSBLL.GetStoreParams(Session("StoreCounter"))
         hidQtyDecimal.Value = dtGrn.Rows(0)("PSN_GRNQTYDECIMAL")
 
         hdnAmountType.Value = "M"
-        QtyDecimal = New PharmacyStoreBLL().GetStoreParams(Session("StoreCounter")).Rows(0)("PSN_GRNQTYDECIMAL")
+        QtyDecimal = _PSBLL.GetStoreParams(Session("StoreCounter")).Rows(0)("PSN_GRNQTYDECIMAL")
 
         hdnStoreCode.Value = Session("StoreCounter")
         If Not IsPostBack Then
@@ -90,7 +89,7 @@ Public Class PharmacyStore_StoreReturnDirect
             _GenFun.RunScript(Me, "$('#btnPrint').hide();", True)
         End If
         Dim strClinic As String
-        strClinic = New PharmacyStoreBLL().GetStoreRetNumber(Session("StoreCounter").ToString)
+        strClinic = _PSBLL.GetStoreRetNumber(Session("StoreCounter").ToString)
         _GenFun.RunScript(Me, "DecimalPlaceRounding();", True)
         'Amount Decimal Setting
         txtReturnNo.Value = strClinic
@@ -121,13 +120,13 @@ Public Class PharmacyStore_StoreReturnDirect
                 hidClinic.Value = CStr(Session("HoCode"))
             End If
 
-            Dim dtStock As DataTable = New PharmacyStoreBLL().GetStoreParams(Session("StoreCounter"))
+            Dim dtStock As DataTable = _PSBLL.GetStoreParams(Session("StoreCounter"))
             If Not IsNothing(dtStock) And dtStock.Rows.Count > 0 Then
                 hdnDecimalQty.Value = dtStock.Rows(0)("PSN_GRNQTYDECIMAL")
             End If
         End If
 
-        Dim MultiStatus As String = New PharmacyStoreBLL().GetMultiHostpitalCheck(Session("HoCode").ToString)
+        Dim MultiStatus As String = _PSBLL.GetMultiHostpitalCheck(Session("HoCode").ToString)
 
 
         hidMultiStatus.Value = MultiStatus.ToString()
@@ -159,8 +158,7 @@ Public Class PharmacyStore_StoreReturnDirect
                 Dim dtMaster As DataTable = _PSBLL.GetStoreReturnMaster(Session("StoreCounter"), hdnSmcSlNo.Value)
                 If dtMaster.Rows.Count > 0 Then
                     txtReturnNo.Value = dtMaster.Rows(0)("SM_NO")
-                    Dim _Genfunction As New GenFunction
-                    txtReturnDate.Value = _Genfunction.GetDateString(CDate(dtMaster.Rows(0)("SMD_DATE")), "dd/MM/yyyy")
+                    txtReturnDate.Value = _GenFun.GetDateString(CDate(dtMaster.Rows(0)("SMD_DATE")), "dd/MM/yyyy")
                     txtOutlet.Value = dtMaster.Rows(0)("OUC_DESC")
                     txtReturnedBy.Value = IIf(IsDBNull(dtMaster.Rows(0)("SMC_RETURBY")) = True, "", dtMaster.Rows(0)("SMC_RETURBY"))
                     txtReceivedBy.Value = IIf(IsDBNull(dtMaster.Rows(0)("SMC_RECVDBY")) = True, "", dtMaster.Rows(0)("SMC_RECVDBY"))
@@ -656,8 +654,7 @@ Public Class PharmacyStore_StoreReturnDirect
                     .StoreRetDetl = _ReturnDTList
                 End With
                 Dim ResultSave As Object
-                Dim _PharStoresBLL As New PharmacyStoreBLL
-                ResultSave = _PharStoresBLL.SaveStoreReturn(_RetMasDTO, "S")
+                ResultSave = _PSBLL.SaveStoreReturn(_RetMasDTO, "S")
                 If TypeOf ResultSave Is Boolean Then
                     If CBool(ResultSave) Then
                         _GenFun.RunScript(Page, "ShowError('Info','Data Saved Successfully');", True)
@@ -729,7 +726,7 @@ Public Class PharmacyStore_StoreReturnDirect
         Dim dtItem As New DataTable
         Try
             _GenFun.CheckSession()
-            Dim dtai As DataTable = New PharmacyStoreBLL().GetInventorySettingsForHospital()
+            Dim dtai As DataTable = _ISBLL.GetInventorySettingsForHospital()
             Dim ADec As Integer = dtai.Rows(0)("HON_DECIMAL")
             Dim InvDec As Integer = dtai.Rows(0)("HON_INVENTORYDECIMAL")
             dtItem = CType(_ISBLL.getItemIssue(Oucode, itemCode, dType, dayVal), DataTable)
@@ -775,7 +772,7 @@ Public Class PharmacyStore_StoreReturnDirect
                     dtItem.Rows(i)("ITC_DOCNO") & "' data-itcslno='" & _
                     dtItem.Rows(i)("ITC_SLNO") & "' data-sucode='" & _
                     dtItem.Rows(i)("SU_CODE") & "' data-docdate='" & _
-                    New GenFunction().GetDateString(CDate(dtItem.Rows(i)("ITD_DOCDT")), "dd/MM/yyyy") & "' data-prate='" & _
+                    _GenFun.GetDateString(CDate(dtItem.Rows(i)("ITD_DOCDT")), "dd/MM/yyyy") & "' data-prate='" & _
                     dtItem.Rows(i)("ITN_PRATE") & "' data-purtype='" & _
                     dtItem.Rows(i)("ITC_PURTYPE") & "' data-mrptype='" & _
                     dtItem.Rows(i)("ITC_MRPTYPE") & "' data-itnstrip='" & _
