@@ -88,11 +88,9 @@ Public Class PharmacyStore_StoreReturnDirect
             txtReturnDate.Value = _GenFun.GetDateString(Date.Now.Date, "dd/MM/yyyy")
             _GenFun.RunScript(Me, "$('#btnPrint').hide();", True)
         End If
-        Dim strClinic As String
-        strClinic = _PSBLL.GetStoreRetNumber(Session("StoreCounter").ToString)
         _GenFun.RunScript(Me, "DecimalPlaceRounding();", True)
         'Amount Decimal Setting
-        txtReturnNo.Value = strClinic
+        txtReturnNo.Value = _PSBLL.GetStoreRetNumber(Session("StoreCounter").ToString)
         If Not IsPostBack Then
 
 
@@ -109,7 +107,7 @@ Public Class PharmacyStore_StoreReturnDirect
                     txtClinic.Value = StrConv(CStr(Session("HoName")), VbStrConv.Uppercase).Trim
                 Else
                     _Criteria.Clear()
-                    _Criteria.Add("MH_Code", "=", CStr(Session("HoCode").ToString), "")
+                    _Criteria.Add("MH_Code", "=", Session("HoCode").ToString, "")
                     Dim HospitalCodeDT As DataTable = MultiHospitalbll.RetrieveAsDt(_Criteria)
                     If Not IsNothing(HospitalCodeDT) Then
                         If HospitalCodeDT.Rows.Count > 0 Then
@@ -126,10 +124,7 @@ Public Class PharmacyStore_StoreReturnDirect
             End If
         End If
 
-        Dim MultiStatus As String = _PSBLL.GetMultiHostpitalCheck(Session("HoCode").ToString)
-
-
-        hidMultiStatus.Value = MultiStatus.ToString()
+        hidMultiStatus.Value = _PSBLL.GetMultiHostpitalCheck(Session("HoCode").ToString)
 
 
         If hidMultiStatus.Value = "Y" Then
@@ -150,7 +145,7 @@ Public Class PharmacyStore_StoreReturnDirect
 
         RptStoreReturnn.Visible = True
         Try
-            Dim dt As DataTable = _PSBLL.GetStoreReturnDetailsForCancel((Session("StoreCounter")), hdnSmcSlNo.Value)
+            Dim dt As DataTable = _PSBLL.GetStoreReturnDetailsForCancel(Session("StoreCounter"), hdnSmcSlNo.Value)
 
             If dt.Rows.Count > 0 And Not IsNothing(dt) Then
                 RptStoreReturnn.DataSource = dt
@@ -399,7 +394,7 @@ Public Class PharmacyStore_StoreReturnDirect
 
                     Next
 
-                    txtAmount.Value = FormatNumber(CDbl(Total), ADecimal, , , True)
+                    txtAmount.Value = FormatNumber(Total, ADecimal, , , True)
                     RptStoreReturn.Controls(RptStoreReturn.Controls.Count - 1).Controls(0).FindControl("txtFooterItemDesc").Focus()
                 Case "EditRow"
                     hdnMode.Value = "E"
@@ -526,7 +521,7 @@ Public Class PharmacyStore_StoreReturnDirect
                         Total += dritm("ITN_QTY") * dritm("ITN_RATE")
                     Next
 
-                    txtAmount.Value = FormatNumber(CDbl(Total), ADecimal, , , True)
+                    txtAmount.Value = FormatNumber(Total, ADecimal, , , True)
 
                 Case "ClearTxt"
                     With RptStoreReturn.Controls(RptStoreReturn.Controls.Count - 1).Controls(0)
@@ -646,8 +641,7 @@ Public Class PharmacyStore_StoreReturnDirect
                         End With
                     Next
 
-                    Dim dri As Integer = _ReturnDTList.FindAll(Function(Item) Item.Removed = False).Count
-                    If dri = 0 Then
+                    If _ReturnDTList.FindAll(Function(Item) Item.Removed = False).Count = 0 Then
                         _GenFun.RunScript(Page, "ShowError('Warning','No Item Found');", False)
                         Exit Sub
                     End If
@@ -729,7 +723,7 @@ Public Class PharmacyStore_StoreReturnDirect
             Dim dtai As DataTable = _ISBLL.GetInventorySettingsForHospital()
             Dim ADec As Integer = dtai.Rows(0)("HON_DECIMAL")
             Dim InvDec As Integer = dtai.Rows(0)("HON_INVENTORYDECIMAL")
-            dtItem = CType(_ISBLL.getItemIssue(Oucode, itemCode, dType, dayVal), DataTable)
+            dtItem = _ISBLL.getItemIssue(Oucode, itemCode, dType, dayVal)
             If Not IsNothing(dtItem) AndAlso dtItem.Rows.Count > 0 Then
                 Dim strData As String = ""
                 Dim intSrate As Integer
@@ -829,7 +823,7 @@ Public Class PharmacyStore_StoreReturnDirect
 
                     End If
                     If Not IsDBNull(dtItem.Rows(i)("Itn_MRP")) Then
-                        strData += "<td style='text-align:right'>" & FormatNumber(CDbl(ItemMRPRate), InvDec, , , True) & " </td>"
+                        strData += "<td style='text-align:right'>" & FormatNumber(ItemMRPRate, InvDec, , , True) & " </td>"
                     Else
                         strData += "<td></td>"
 
